@@ -333,7 +333,7 @@ Public Class Form1
                 a = rng.Next(94, 256)
                 If (indx >> 1) << 1 = indx Then
                     b = a * 0.68
-                    c = (a = rng.Next(24, 48))
+                    c = rng.Next(24, 48)
                 Else
                     b = a
                     c = a
@@ -413,7 +413,7 @@ Public Class Form1
                 c = rng.Next(16, 256)
         End Select
 
-        emitter(indx).colour = 255 + (a << 16) + (b << 8) + c
+        emitter(indx).colour = AlphaMask + (a << 16) + (b << 8) + c
 
     End Sub
 
