@@ -447,7 +447,7 @@ Public Class Form1
 
     Private Sub Move_particles()
 
-        Parallel.For(0, tmaxp - 1, opti,
+        Parallel.For(0, tmaxp + 1, opti,
             Sub(i)
                 Dim j As Integer
                 Dim jj As Integer
@@ -574,7 +574,7 @@ Public Class Form1
 
     Private Sub Clear_array()
 
-        Parallel.For(0, bigarray.Length - 1,
+        Parallel.For(0, bigarray.Length,
             Sub(j)
                 bigarray(j) = AlphaMask
             End Sub)
