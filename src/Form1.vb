@@ -75,7 +75,7 @@ Public Class Form1
         Array.Clear(args, 0, args.Length)
 
         If Not config Then
-            Me.Config()
+            Setup_screen()
             For a As Integer = 0 To max_E
                 Init_e(a)
             Next
@@ -120,7 +120,7 @@ Public Class Form1
 
     End Sub
 
-    Private Sub Config()
+    Private Sub Setup_screen()
 
         FormBorderStyle = FormBorderStyle.None
         BackColor = Color.Black
