@@ -27,7 +27,7 @@ Public Class Form1
     Dim camera, camtarget, screencenter As Vector3
     Dim tim2 As Integer = 0
     Dim fuzz As Double = 1.6
-    Dim mousey As Point
+    Dim last_mouse As Point
     Dim monocol As Integer = 7
     Dim ager As Integer = 3
     Dim spin As Integer = 6
@@ -109,7 +109,7 @@ Public Class Form1
             Timer1.Enabled = True
             Timer1.Start()
 
-            mousey = MousePosition
+            last_mouse = MousePosition
 
         Else
 
@@ -589,10 +589,10 @@ Public Class Form1
 
         ' Moves of 40 px or less per event are ignored, so small jitter does not end the
         ' screensaver.
-        If Math.Abs(MousePosition.X - mousey.X) > 40 Then Ender()
-        If Math.Abs(MousePosition.Y - mousey.Y) > 40 Then Ender()
+        If Math.Abs(MousePosition.X - last_mouse.X) > 40 Then Ender()
+        If Math.Abs(MousePosition.Y - last_mouse.Y) > 40 Then Ender()
 
-        mousey = MousePosition
+        last_mouse = MousePosition
 
     End Sub
 
