@@ -25,7 +25,7 @@ Public Class Form1
     Dim rotz As Single = 2 / 180 * Math.PI
     Dim rott As Single = 2 / 180 * Math.PI
     Dim camera, camtarget, screencenter As Vector3
-    Dim tim2 As Integer = 0
+    Dim cycle_slot As Integer = 0
     Dim fuzz As Double = 1.6
     Dim last_mouse As Point
     Dim monocol As Integer = 7
@@ -206,25 +206,25 @@ Public Class Form1
         time_stuff.Stop()
         Dim milli As Double = time_stuff.Elapsed.TotalMilliseconds
 
-        Dim tim As Integer = Timer1.Interval - 2
+        Dim budget As Integer = Timer1.Interval - 2
 
         ' The particle count adapts to frame time. The budget is the timer interval minus 2 ms,
         ' which is 23 ms at 25 ms. Over budget drops 1500 particles, and under budget adds 1200
         ' while staying below max_P.
-        If milli > tim Then tmaxp -= 1500
-        If milli < tim AndAlso tmaxp < max_P - 1200 Then tmaxp += 1200
+        If milli > budget Then tmaxp -= 1500
+        If milli < budget AndAlso tmaxp < max_P - 1200 Then tmaxp += 1200
 
         time_stuff.Reset()
 
     End Sub
 
     ''' <summary>
-    ''' tim2 cycles from 0 to 30, which is 31 ticks or about 37 s at 1200 ms. Each Case is a fixed
+    ''' cycle_slot runs from 0 to 30, which is 31 ticks or about 37 s at 1200 ms. Each Case is a fixed
     ''' slot within that cycle.
     ''' </summary>
     Private Sub Timer2_Tick(sender As Object, e As EventArgs) Handles Timer2.Tick
 
-        Select Case tim2
+        Select Case cycle_slot
 
             Case 0, 15
 
@@ -268,7 +268,7 @@ Public Class Form1
 
         End Select
 
-        If tim2 >= 30 Then tim2 = 0 Else tim2 += 1
+        If cycle_slot >= 30 Then cycle_slot = 0 Else cycle_slot += 1
 
     End Sub
 
