@@ -450,15 +450,15 @@ Public Class Form1
         Parallel.For(0, tmaxp + 1, opti,
             Sub(i)
                 Dim j As Integer
-                Dim jj As Integer
+                Dim fade As Integer
 
                 If particle(i).age > 450 Then
                     particle(i).status = 3
                 Else
                     particle(i).location += particle(i).speed
                     ' Older particles blend further toward the background. Age runs up to 450, so
-                    ' jj stays at 225 or below, out of a full weight of 256.
-                    jj = particle(i).age >> 1
+                    ' fade stays at 225 or below, out of a full weight of 256.
+                    fade = particle(i).age >> 1
                 End If
 
                 Dim rot, trot As Quaternion
@@ -502,11 +502,11 @@ Public Class Form1
                             Dim C2 As Integer = particle(i).colour And &HFF00
 
                             ' Red and blue are blended in one multiply and green in another,
-                            ' moving the particle colour toward the pixel already there by jj/256,
-                            ' then re-masked. For example, green 200 over black with jj 128 gives
+                            ' moving the particle colour toward the pixel already there by fade/256,
+                            ' then re-masked. For example, green 200 over black with fade 128 gives
                             ' 200 - 100 = 100.
-                            C1 += (((bigarray(j) And &HFF00FF) - C1) * jj) >> 8
-                            C2 += (((bigarray(j) And &HFF00) - C2) * jj) >> 8
+                            C1 += (((bigarray(j) And &HFF00FF) - C1) * fade) >> 8
+                            C2 += (((bigarray(j) And &HFF00) - C2) * fade) >> 8
 
 
                             bigarray(j) = (C1 And &HFF00FF) Or (C2 And &HFF00)
