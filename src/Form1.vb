@@ -20,7 +20,7 @@ Public Class Form1
     Dim bmp As Bitmap
     Dim picbox As New PictureBox
 
-    Dim bigarray() As Integer
+    Dim pixels() As Integer
     Dim size_array As Integer
     Dim rotz As Single = 2 / 180 * Math.PI
     Dim rott As Single = 2 / 180 * Math.PI
@@ -162,7 +162,7 @@ Public Class Form1
         Top = 0
 
         size_array = Swidth * Sheight
-        Array.Resize(Of Integer)(bigarray, size_array)
+        Array.Resize(Of Integer)(pixels, size_array)
 
         ' The screen centre is the pivot for every rotation.
         screencenter.X = Swidth >> 1
@@ -505,11 +505,11 @@ Public Class Form1
                             ' moving the particle colour toward the pixel already there by fade/256,
                             ' then re-masked. For example, green 200 over black with fade 128 gives
                             ' 200 - 100 = 100.
-                            C1 += (((bigarray(j) And &HFF00FF) - C1) * fade) >> 8
-                            C2 += (((bigarray(j) And &HFF00) - C2) * fade) >> 8
+                            C1 += (((pixels(j) And &HFF00FF) - C1) * fade) >> 8
+                            C2 += (((pixels(j) And &HFF00) - C2) * fade) >> 8
 
 
-                            bigarray(j) = (C1 And &HFF00FF) Or (C2 And &HFF00)
+                            pixels(j) = (C1 And &HFF00FF) Or (C2 And &HFF00)
 
                         End If
 
@@ -565,7 +565,7 @@ Public Class Form1
 
         ' A 32bpp row has no padding, so the stride equals Swidth * 4 and the whole buffer copies
         ' in one call.
-        Marshal.Copy(bigarray, 0, ptr, size_array)
+        Marshal.Copy(pixels, 0, ptr, size_array)
 
         bmp.UnlockBits(bmpData)
         picbox.Image = bmp
@@ -574,9 +574,9 @@ Public Class Form1
 
     Private Sub Clear_array()
 
-        Parallel.For(0, bigarray.Length,
+        Parallel.For(0, pixels.Length,
             Sub(j)
-                bigarray(j) = AlphaMask
+                pixels(j) = AlphaMask
             End Sub)
 
     End Sub
