@@ -283,9 +283,9 @@ Public Class Form1
             particle(indx).location = emitter(a).location
             ' Each axis gets a whole number in about ±fuzz plus a fraction, and the result is then
             ' scaled by a random 0..1. With fuzz 1.6 the whole part runs from -2 to 2.
-            particle(indx).speed.X = CType(rng.Next(-fuzz, fuzz + 1.0) + rng.NextDouble(), Single)
-            particle(indx).speed.Y = CType(rng.Next(-fuzz, fuzz + 1.0) + rng.NextDouble(), Single)
-            particle(indx).speed.Z = CType(rng.Next(-fuzz, fuzz + 1.0) + rng.NextDouble(), Single)
+            particle(indx).speed.X = rng.Next(-fuzz, fuzz + 1.0) + rng.NextDouble()
+            particle(indx).speed.Y = rng.Next(-fuzz, fuzz + 1.0) + rng.NextDouble()
+            particle(indx).speed.Z = rng.Next(-fuzz, fuzz + 1.0) + rng.NextDouble()
             particle(indx).speed *= rng.NextDouble()
             ' Starting ages vary so that particles from one emitter do not fade in step.
             particle(indx).age = rng.Next(125)
@@ -310,7 +310,7 @@ Public Class Form1
 
         ' Spin is a field, so this sign flip also carries over to emitters initialised later.
         If rng.Next(4) = 1 Then spin *= -1
-        emitter(indx).direction.Z = CType(spin / 180 * Math.PI, Single)
+        emitter(indx).direction.Z = spin / 180 * Math.PI
 
 
         Select Case monocol
