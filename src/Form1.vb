@@ -54,7 +54,7 @@ Public Class Form1
 
     Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         AllowTransparency = False
-        Dim args(10) As String
+        Dim args() As String
         Dim config As Boolean = False
 
         args = System.Environment.GetCommandLineArgs()
