@@ -49,5 +49,4 @@ Partial Class Form1
 
     Friend WithEvents Timer1 As Timer
     Friend WithEvents Timer2 As Timer
-    Friend WithEvents Label1 As Label
 End Class
