@@ -7,7 +7,7 @@ Public Class Form1
     Dim regkey As RegistryKey = Registry.CurrentUser.CreateSubKey("Software\Spin2")
     Dim opti As New ParallelOptions
     Const AlphaMask As Integer = &HFF000000
-    Dim time_stuff As New Diagnostics.Stopwatch()
+    Dim frame_stopwatch As New Diagnostics.Stopwatch()
     Dim max_P As Integer = 1251000
     Dim tmaxp As Integer = max_P * 0.5
 
@@ -193,7 +193,7 @@ Public Class Form1
 
     Private Sub Timer1_Tick(sender As Object, e As EventArgs) Handles Timer1.Tick
 
-        time_stuff.Start()
+        frame_stopwatch.Start()
 
         If rng.Next(2) = 1 Then Init_e(rng.Next(max_E + 1))
 
@@ -203,8 +203,8 @@ Public Class Form1
 
         Move_particles()
 
-        time_stuff.Stop()
-        Dim milli As Double = time_stuff.Elapsed.TotalMilliseconds
+        frame_stopwatch.Stop()
+        Dim milli As Double = frame_stopwatch.Elapsed.TotalMilliseconds
 
         Dim budget As Integer = Timer1.Interval - 2
 
@@ -214,7 +214,7 @@ Public Class Form1
         If milli > budget Then tmaxp -= 1500
         If milli < budget AndAlso tmaxp < max_P - 1200 Then tmaxp += 1200
 
-        time_stuff.Reset()
+        frame_stopwatch.Reset()
 
     End Sub
 
